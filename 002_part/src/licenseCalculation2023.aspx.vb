@@ -111,7 +111,7 @@ Partial Class editor_licensing_licenseCalculation2023
         script.AppendLine("     });")
         script.AppendLine("});")
         script.AppendLine(" callAsync = function($link){")
-        script.AppendLine("     let form_data = JSON.stringify({scheme_guid: $link.attr('data-scheme-guid'), year: $link.attr('data-year'), month: $link.attr('data-month'), is_lite: $link.attr('data-is-lite'), license_level_of_product: $link.attr('data-license-level-of-product')});")
+        script.AppendLine("     let form_data = JSON.stringify({ext_sch_def_guid: $link.attr('data-ext-sch-def-guid'), year: $link.attr('data-year'), month: $link.attr('data-month')});")
         script.AppendLine("     $.ajax({")
         script.AppendLine("         cache: false,")
         script.AppendLine("         dataType: 'json',")
@@ -125,7 +125,7 @@ Partial Class editor_licensing_licenseCalculation2023
         script.AppendLine("             console.info('resp_data', data);")
         ' Removing the class stops later clicks on this link from starting another generation.
         script.AppendFormat("           $link.removeClass('{0}');", pCss_have_to_load)
-        script.AppendFormat("           $link.attr('href', '{0}?guid=' + data.pdf_guid + '&y=' + data.year + '&m=' + data.month + '&desc=' + data.scheme_desc);", "../../handlers/licensing/licCalc2023_dlPDF.ashx")
+        script.AppendFormat("           $link.attr('href', '{0}?guid=' + data.pdf_guid + '&ext_sch_def_guid=' + data.ext_sch_def_guid + '&y=' + data.year + '&m=' + data.month);", "../../handlers/licensing/licCalc2023_dlPDF.ashx")
         script.AppendFormat("           $('img', $link).attr('src', '{0}')", Consts.URLs.Images.Icons.x48.pdf)
         script.AppendLine("         }")
         script.AppendLine("     });")
@@ -187,14 +187,14 @@ Partial Class editor_licensing_licenseCalculation2023
                 hardCopyGuid = match.GUID
             End If
 
-            Rendering.DrawPDFtIcon(tbl_pdfResults, hardCopyGuid, schemeGUID, isLite, licenseLevelOfProduct, calcDate.Year, calcDate.Month, foundScheme.CustomerDescription, foundScheme.SchemeDescription)
+            Rendering.DrawPDFtIcon(tbl_pdfResults, hardCopyGuid, foundScheme.GUID, isLite, licenseLevelOfProduct, calcDate.Year, calcDate.Month, foundScheme.CustomerDescription, foundScheme.SchemeDescription)
         Next
     End Sub
 
     Private Function GetExternSchemesFromXML() As ExternSchemesDefinition
         Dim exErr As Exception = Nothing
         Dim fName As String = "extern_scheme_definitions.xml"
-        Dim calcDir As String = "C:\NinjaAutoprovAppData\"
+        Dim calcDir As String = IO.Path.Combine(System.Web.HttpRuntime.AppDomainAppPath, System.Configuration.ConfigurationManager.AppSettings("NinjaAutoprovAppData"))
         Dim fullFPath As String = IO.Path.Combine(calcDir, fName)
         Dim _xml As String = InOut.ReadTextData(fullFPath, exErr)
 
@@ -216,6 +216,7 @@ Partial Class editor_licensing_licenseCalculation2023
             ' never be found by the buttons.
             For Each exScheme In customer.ExternSchemes.FindAll(Function(x) Not String.IsNullOrEmpty(x.LicenseLevelOfProduct) Or x.IsLite)
                 retval.Add(New SchemeDefinition With {
+                           .GUID = exScheme.GUID,
                            .CustomerGUID = customer.CustomerGUID,
                            .CustomerDescription = customer.Description,
                            .SchemeGUID = exScheme.SchemeGUID,
@@ -230,6 +231,7 @@ Partial Class editor_licensing_licenseCalculation2023
     End Function
 
     Private Class SchemeDefinition
+        Friend Property GUID As String
         Friend Property CustomerGUID As String
         Friend Property CustomerDescription As String
         Friend Property SchemeGUID As String
@@ -247,7 +249,7 @@ Partial Class editor_licensing_licenseCalculation2023
     End Class
 
     Private Class Rendering
-        Friend Shared Sub DrawPDFtIcon(tbl_pdfResults As Table, pdfGUID As String, schemeGUID As String, isLite As Boolean, licenseLevelOfProduct As String, year As Integer, month As Integer, customerDesc As String, schemeDesc As String)
+        Friend Shared Sub DrawPDFtIcon(tbl_pdfResults As Table, pdfGUID As String, extSchDefGUID As String, isLite As Boolean, licenseLevelOfProduct As String, year As Integer, month As Integer, customerDesc As String, schemeDesc As String)
             tbl_pdfResults.CssClass = "tbl_PdfResults"
 
             ' A new row starts only when the year differs from the last row. This needs the input
@@ -272,11 +274,11 @@ Partial Class editor_licensing_licenseCalculation2023
             ' If a stored PDF exists, the icon links straight to the download. Otherwise it
             ' carries the data the async generator needs.
             If Not String.IsNullOrEmpty(pdfGUID) Then
-                dl.NavigateUrl = String.Format("{0}?guid={1}&y={2}&m={3}&desc={4}", "../../handlers/licensing/licCalc2023_dlPDF.ashx", pdfGUID, CStr(year), CStr(month), schemeDesc)
-            ElseIf Not String.IsNullOrEmpty(schemeGUID) Then
+                dl.NavigateUrl = String.Format("{0}?guid={1}&ext_sch_def_guid={2}&y={3}&m={4}", "../../handlers/licensing/licCalc2023_dlPDF.ashx", pdfGUID, extSchDefGUID, CStr(year), CStr(month))
+            ElseIf Not String.IsNullOrEmpty(extSchDefGUID) Then
                 dl.NavigateUrl = "#"
                 dl.CssClass = pCss_have_to_load
-                dl.Attributes.Add("data-scheme-guid", schemeGUID)
+                dl.Attributes.Add("data-ext-sch-def-guid", extSchDefGUID)
                 dl.Attributes.Add("data-year", year)
                 dl.Attributes.Add("data-month", month)
                 ' The generator receives lowercase "true" or "false" here, not the "True" used on
@@ -284,7 +286,7 @@ Partial Class editor_licensing_licenseCalculation2023
                 dl.Attributes.Add("data-is-lite", isLite.ToString.ToLower)
                 dl.Attributes.Add("data-license-level-of-product", licenseLevelOfProduct)
             End If
-            ' Spaces anywhere in the URL, including the scheme description, become underscores.
+            ' Spaces anywhere in the URL become underscores.
             ' When neither GUID is set, the URL stays empty and the icon has no image.
             dl.NavigateUrl = Replace(dl.NavigateUrl, " ", "_")
             dl.Target = "_blank"
@@ -296,7 +298,7 @@ Partial Class editor_licensing_licenseCalculation2023
             divIcon.Controls.Add(img)
             If Not String.IsNullOrEmpty(pdfGUID) Then
                 img.ImageUrl = Consts.URLs.Images.Icons.x48.pdf
-            ElseIf Not String.IsNullOrEmpty(schemeGUID) Then
+            ElseIf Not String.IsNullOrEmpty(extSchDefGUID) Then
                 img.ImageUrl = Consts.URLs.Images.Icons.x48.sync_
             End If
 

@@ -21,11 +21,11 @@ Implements System.Web.SessionState.IRequiresSessionState
     ''' </summary>
     Private Class DbTableNames
         Friend Shared license_calculation_external_scheme_definitions As String = DB.GetTableName(dbTables.license_calculation_external_scheme_definitions)
-        Friend Shared licenseCodes As String = DB.GetTableName(dbTables.licenseCodes)
+        Friend Shared licenseCodes As String = DB.GetTableName(dbTables.ninja_keys_license_codes)
         Friend Shared requestCustomers As String = DB.GetTableName(dbTables.requestCustomers)
-        Friend Shared requestHistory As String = DB.GetTableName(dbTables.requestHistory)
-        Friend Shared requestCalculation As String = DB.GetTableName(dbTables.requestCalculation)
-        Friend Shared requestCalculationHardcopy As String = DB.GetTableName(dbTables.requestCalculationHardcopy)
+        Friend Shared requestHistory As String = DB.GetTableName(dbTables.ninja_keys_request_license_history)
+        Friend Shared requestCalculation As String = DB.GetTableName(dbTables.ninja_keys_request_license_calculation)
+        Friend Shared requestCalculationHardcopy As String = DB.GetTableName(dbTables.ninja_keys_request_license_calculation_hardcopy)
         Friend Shared requestCalculationUpdates As String = DB.GetTableName(dbTables.requestCalculationUpdates)
         Friend Shared requestCalculationCancellations As String = DB.GetTableName(dbTables.requestCalculationCancellations)
         Friend Shared ninja_poll_incoming_month_distinct As String = DB.GetTableName(dbTables.ninja_poll_incoming_month_distinct)
@@ -76,7 +76,7 @@ Implements System.Web.SessionState.IRequiresSessionState
 
                 PageRights.HasPageRights(vars.agent, CInt(pRightShow), CInt(pRightEdit), "You are not allowed to see this page!", Nothing)
 
-                _IsWwwMyProvisioningSuperAdmin = Common.IsMelvaRexSuperAdmin(_license.customerGUID, .AgentType)
+                _IsWwwMyProvisioningSuperAdmin = HelpersAutoprov.Common.IsMelvaRexSuperAdmin(_license.customerGUID, .AgentType)
             End With
 
             LoadJS()

@@ -667,7 +667,7 @@ Partial Class licCalc2023_genPDF
         PDF.Layout.Header.ShowOnEveryPage = False
         PDF.Layout.Header.Height = 24
         ' Both header sums show the number of IDs.
-        PDF.Layout.Header.Content = HTML.RenderControl(Rendering.WriteDocumentHeader(calcMonth, customerValue, customerText, schemeValue, schemeText, LICIDs.Count, LICIDs.Count))
+        PDF.Layout.Header.Content = HTML.RenderControl(Rendering.WriteDocumentHeader(calcMonth, customerText, customerValue, schemeText, schemeValue, LICIDs.Count, LICIDs.Count))
         PDF.Layout.Footer.Show = False
         PDF.Layout.Content.AddBlankPageForDuplex = True
         PDF.Layout.Content.Content = HTML.RenderControl(Rendering.WriteLICIDs(LICIDs, calcMonth, unitPrice))
@@ -717,6 +717,52 @@ Partial Class licCalc2023_genPDF
         Return arLICIDs.Cast(Of String).ToList
 
     End Function
+
+    ''' <summary>
+    ''' Generates the PDF of the month that form_data (JSON of incoming_data) names, stores it and
+    ''' answers JSON of outgoing_data. The current month goes to the temp table, once a day.
+    ''' </summary>
+    Public Sub ProcessRequest(context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
+        Dim vars As SessionVars = context.Session("SessionVariables")
+        If vars Is Nothing OrElse vars.agent.GUID = "" Then Exit Sub
+        Dim license As AutoprovLibs.ServerLicense.Lic = HelpersAutoprov.Application.GetApplicationGlobalVariable("AppVarName_License")
+        If license Is Nothing Then Exit Sub
+        If Not HelpersAutoprov.Common.IsGlobalAldeVanSuperAdmin(license.customerGUID, vars.agent.AgentType) Then Exit Sub
+
+        Dim inData As incoming_data = New System.Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of incoming_data)(context.Request.QueryString("form_data"))
+        Dim def As DBGenerics.license_calculation_external_scheme_definition = DBData.GetExternalSchemeDefinitions().Find(Function(x) x.GUID = inData.ext_sch_def_guid)
+        If def Is Nothing Then Exit Sub
+        Dim calcMonth As New Date(inData.year, inData.month, 1)
+        Dim isCurrentMonth As Boolean = calcMonth = New Date(Today.Year, Today.Month, 1)
+        Dim isCalranex As Boolean = def.IsLite Or Not String.IsNullOrEmpty(def.LicenseLevelOfProduct)
+        Dim pricing As List(Of LicensePricing) = LicensePricing.GetPricing(calcMonth)
+
+        Dim pdfGUID As String = String.Empty
+        If isCurrentMonth Then pdfGUID = DBSaves_TempData.GetExtistingThisMonthPDF_GUID(def.SchemeGUID, def.IsLite, def.LicenseLevelOfProduct)
+        If String.IsNullOrEmpty(pdfGUID) Then
+            Dim pdfData As Byte()
+            If isCalranex Then
+                Dim LICIDs As List(Of String) = GetMonthDistinctLICIDs(def.SchemeGUID, calcMonth, def.LicenseLevelOfProduct, def.IsLite)
+                pdfData = GeneratePDF(calcMonth, LICIDs, def.CustomerGUID, def.CustomerDesc, def.SchemeGUID, def.SchemeDesc, GetUnitPrice(LICIDs.Count, pricing))
+            Else
+                Dim calculations As List(Of DBGenerics.Calculation) = MonthCalculation(def.CustomerGUID, def.SchemeGUID, calcMonth, pricing, DBData.GetLicenseKeys(def.CustomerGUID, def.SchemeGUID))
+                pdfData = DBSaves_GeneralCalculation.GeneratePDF(def, calcMonth, calculations)
+                If Not isCurrentMonth Then DBSaves_GeneralCalculation.SaveCalculations(def.CustomerGUID, def.SchemeGUID, calculations)
+            End If
+
+            If isCurrentMonth Then
+                pdfGUID = DBSaves_TempData.SavePDF(pdfData, def.SchemeGUID, def.IsLite, def.LicenseLevelOfProduct)
+            ElseIf isCalranex Then
+                pdfGUID = SavePDF(def.SchemeGUID, def.LicenseLevelOfProduct, calcMonth, pdfData)
+            Else
+                pdfGUID = Common.NewGUID(32)
+                DBSaves_GeneralCalculation.SaveHardCopy(def.CustomerGUID, def.SchemeGUID, New DBGenerics.REQUEST_CALCULATION_HARD_COPY With {
+                    .GUID = pdfGUID, .CustomerGUID = def.CustomerGUID, .SchemeGUID = def.SchemeGUID, .CalculationMonth = calcMonth, .PDF = pdfData})
+            End If
+        End If
+
+        json.ResponseJSonObject(New outgoing_data With {.pdf_guid = pdfGUID, .ext_sch_def_guid = def.GUID, .year = calcMonth.Year, .month = calcMonth.Month})
+    End Sub
 
     ''' <summary>
     ''' A new handler instance is created for every request.

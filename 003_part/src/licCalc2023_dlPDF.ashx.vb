@@ -11,7 +11,7 @@ Public Class licCalc2023_dlPDF
 
     Private Class TableNames
         Friend Shared license_calculation_external_scheme_definitions As String = DB.GetTableName(dbTables.license_calculation_external_scheme_definitions)
-        Friend Shared requestCalculationHardcopy As String = DB.GetTableName(dbTables.ninja_request_license_calculation_hardcopy)
+        Friend Shared requestCalculationHardcopy As String = DB.GetTableName(dbTables.ninja_keys_request_license_calculation_hardcopy)
         Friend Shared license_calculation_calranex_pdf As String = DB.GetTableName(dbTables.license_calculation_calranex_pdf)
         Friend Shared license_calculation_pdf_temp As String = DB.GetTableName(dbTables.license_calculation_pdf_temp)
     End Class
@@ -33,7 +33,7 @@ Public Class licCalc2023_dlPDF
         If vars Is Nothing OrElse vars.agent.GUID = "" Then Exit Sub
         Dim license As ServerLicense.Lic = Application.GetApplicationGlobalVariable("AppVarName_License")
         If license Is Nothing Then Exit Sub
-        If Not Common.IsGlobalAldeVanSuperAdmin(license.customerGUID, vars.agent.AgentType) Then Exit Sub
+        If Not HelpersAutoprov.Common.IsGlobalAldeVanSuperAdmin(license.customerGUID, vars.agent.AgentType) Then Exit Sub
 
         Dim req As HttpRequest = HttpContext.Current.Request
         Dim guid As String = req.QueryString("ext_sch_def_guid")
@@ -112,13 +112,13 @@ Public Class licenseCalcHardCopies
         If vars Is Nothing OrElse vars.agent.GUID = "" Then Exit Sub
         Dim license As ServerLicense.Lic = Application.GetApplicationGlobalVariable("AppVarName_License")
         If license Is Nothing Then Exit Sub
-        If Not Common.IsGlobalAldeVanSuperAdmin(license.customerGUID, vars.agent.AgentType) Then Exit Sub
+        If Not HelpersAutoprov.Common.IsGlobalAldeVanSuperAdmin(license.customerGUID, vars.agent.AgentType) Then Exit Sub
 
         Dim req As HttpRequest = HttpContext.Current.Request
         Dim cid As String = req.QueryString("cid")
         Dim sid As String = req.QueryString("sid")
 
-        Dim tbl As String = DB.GetTableName(dbTables.ninja_request_license_calculation_hardcopy)
+        Dim tbl As String = DB.GetTableName(dbTables.ninja_keys_request_license_calculation_hardcopy)
 
         ' A missing cid or sid becomes Nothing, which String.Format writes as an empty string, so
         ' that filter compares against ''.

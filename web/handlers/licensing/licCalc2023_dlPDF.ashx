@@ -1,0 +1,1 @@
+<%@ WebHandler Language="C#" Class="licCalc2023_dlPDF" %>
