@@ -95,8 +95,8 @@ CREATE TABLE IF NOT EXISTS Params (
   active INT NOT NULL DEFAULT 0,
   paramsType INT NOT NULL DEFAULT 0,
   lcid VARCHAR(16) NOT NULL DEFAULT '',
-  params TEXT,
-  params_enc TEXT,
+  params TEXT NOT NULL DEFAULT '',
+  params_enc TEXT NOT NULL DEFAULT '',
   messageType INT NOT NULL DEFAULT 0,
   Deleted INT NOT NULL DEFAULT 0
 );

@@ -39,9 +39,9 @@ Namespace HelpersAutoprov
     End Class
 
     Public Module AppData
-        ''' <summary>A file of the site's App_Data folder (of the program's folder outside a site).</summary>
+        ''' <summary>A file of the App_Data folder of the site's root (of the program's folder outside a site).</summary>
         Public Function AppDataPath(fileName As String) As String
-            Return IO.Path.Combine(If(HttpRuntime.AppDomainAppPath, AppDomain.CurrentDomain.BaseDirectory), "App_Data", fileName)
+            Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App_Data", fileName)
         End Function
     End Module
 
