@@ -17,12 +17,11 @@ mysql -e "CREATE DATABASE IF NOT EXISTS $DB_NAME;
   GRANT ALL ON $DB_NAME.* TO 'autoprov'@'127.0.0.1';"
 mysql "$DB_NAME" < db/schema.sql
 
-[ -f "$run/fcgi.pid" ] && kill "$(cat "$run/fcgi.pid")" 2>/dev/null || true
-[ -f "$run/nginx.pid" ] && kill "$(cat "$run/nginx.pid")" 2>/dev/null || true
+pkill -f "socket=tcp:127.0.0.1:$FCGI_PORT " || true
+pkill -f "nginx -c $run/nginx.conf" || true
 sleep 1
 MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$WEB_ROOT" /socket=tcp:127.0.0.1:$FCGI_PORT \
   /printlog=false >"$run/fcgi.log" 2>&1 &
-echo $! >"$run/fcgi.pid"
 
 cat >"$run/nginx.conf" <<CONF
 worker_processes 1;
