@@ -735,11 +735,11 @@ Partial Class licCalc2023_genPDF
         Dim calcMonth As New Date(inData.year, inData.month, 1)
         Dim isCurrentMonth As Boolean = calcMonth = New Date(Today.Year, Today.Month, 1)
         Dim isCalranex As Boolean = def.IsLite Or Not String.IsNullOrEmpty(def.LicenseLevelOfProduct)
-        Dim pricing As List(Of LicensePricing) = LicensePricing.GetPricing(calcMonth)
 
         Dim pdfGUID As String = String.Empty
         If isCurrentMonth Then pdfGUID = DBSaves_TempData.GetExtistingThisMonthPDF_GUID(def.SchemeGUID, def.IsLite, def.LicenseLevelOfProduct)
         If String.IsNullOrEmpty(pdfGUID) Then
+            Dim pricing As List(Of LicensePricing) = LicensePricing.GetPricing(calcMonth)
             Dim pdfData As Byte()
             If isCalranex Then
                 Dim LICIDs As List(Of String) = GetMonthDistinctLICIDs(def.SchemeGUID, calcMonth, def.LicenseLevelOfProduct, def.IsLite)
