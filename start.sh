@@ -10,6 +10,7 @@ if ! mysqladmin ping >/dev/null 2>&1; then
   (service mariadb start || (mysqld_safe >/dev/null 2>&1 &)) >/dev/null 2>&1
   for i in $(seq 30); do mysqladmin ping >/dev/null 2>&1 && break; sleep 1; done
 fi
+[ -z "$DB_FRESH" ] || mysql -e "DROP DATABASE IF EXISTS $DB_NAME"
 mysql -e "CREATE DATABASE IF NOT EXISTS $DB_NAME;
   CREATE USER IF NOT EXISTS 'autoprov'@'localhost' IDENTIFIED BY 'autoprov';
   CREATE USER IF NOT EXISTS 'autoprov'@'127.0.0.1' IDENTIFIED BY 'autoprov';
@@ -50,7 +51,7 @@ CONF
 nginx -c "$run/nginx.conf"
 
 url=http://127.0.0.1:$SITE_PORT
-for i in $(seq 60); do curl -s -o /dev/null "$url/editor/builder/error.aspx" && break; sleep 1; done
+for i in $(seq 60); do curl -sf -o /dev/null "$url/editor/builder/error.aspx" && break; sleep 1; done
 echo "Site: $url (web root $WEB_ROOT, database $DB_NAME)"
 echo "  sign in (stand-in): $url/signin.ashx?guid=<agent>&type=SuperAdmin&rights=licensing_boxes_view,licensing_diagramUsers_show&ReturnUrl=<page>"
 echo "  $url/editor/licensing/licenseCalculation2023bis.aspx"

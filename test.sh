@@ -8,8 +8,7 @@ site=/tmp/licensing-test-web
 rm -rf "$site" && cp -r web "$site"
 cp tests/LicenseModule/bin/TestLicenseModule.dll "$site/bin/"
 sed -i 's#</system.web>#<httpModules><add name="TestLicence" type="TestLicenseModule, TestLicenseModule" /></httpModules></system.web>#; s/Database=autoprov;/Database=autoprov_test;/' "$site/web.config"
-mysql -e "DROP DATABASE IF EXISTS autoprov_test" 2>/dev/null || true
-WEB_ROOT=$site SITE_PORT=8081 FCGI_PORT=9001 DB_NAME=autoprov_test ./start.sh >/dev/null
+WEB_ROOT=$site SITE_PORT=8081 FCGI_PORT=9001 DB_NAME=autoprov_test DB_FRESH=1 ./start.sh >/dev/null
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 set +e
 MONO_IOMAP=all mono "$runner" tests/LicensingTests/bin/LicensingTests.dll tests/Queries2Tests/bin/Queries2Tests.dll -noshadow -parallel none | tee /tmp/licensing-tests.log
