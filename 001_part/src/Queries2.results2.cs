@@ -78,8 +78,10 @@ public partial class Queries2
             _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("active", active));
             _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("paramsType", (int)paramsType));
             _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("lcid", lcid));
-            _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("params", @params));
-            if (paramsType == AutoprovConsts.ParamsTypes.CustomerEncryptedParams & encryptionOK)
+            bool encrypt = paramsType == AutoprovConsts.ParamsTypes.CustomerEncryptedParams & encryptionOK;
+            // Encrypted params are kept in params_enc alone
+            _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("params", encrypt ? "" : @params));
+            if (encrypt)
             {
                 _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("params_enc", AutoprovLibs.v2017.Cloud.AESCrypto.Encryption.String2String(@params, Conversions.ToString(AutoprovLibs.v2017.Cloud.AES_Encryption_DATABASE_INTERNAL_KEY))));
             }
@@ -163,9 +165,9 @@ public partial class Queries2
                 System.Data.DataTable dtParamsOrderedByParamsLen = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(tableNameParams, _sb.ToString(), "");
                 foreach (System.Data.DataRow dr_ in dtParamsOrderedByParamsLen.Rows)
                 {
-                    if (Operators.ConditionalCompareObjectGreater(dr_["params"], "", false) && Conversions.ToString(dr_["params"]).Length > maxlength)
+                    if (Operators.ConditionalCompareObjectGreater(dr_["params"], "", false) || Operators.ConditionalCompareObjectGreater(dr_["params_enc"], "", false))
                     {
-                        maxlength = Conversions.ToString(dr_["params"]).Length;
+                        maxlength = Math.Max(maxlength, Conversions.ToString(dr_["params"]).Length);
                     }
                     else
                     {
@@ -443,7 +445,7 @@ public partial class Queries2
             }
             else if ((!agentIsSuperAdmin) & (!(agentSchemes == null)))
             {
-                whereString = string.Format("SchemeGUID IN ({0})", HelpersObnorelPublic.Common.ArrayToString(agentSchemes, ",", "'", "'"));
+                whereString = string.Format("SchemeGUID IN ({0})", agentSchemes.Count > 0 ? HelpersObnorelPublic.Common.ArrayToString(agentSchemes, ",", "'", "'") : "NULL");
             }
 
             // Collect data with schemeguid etc.

@@ -202,6 +202,8 @@ Partial Class editor_licensing_licenseCalculation2023
         Dim exDeserialize As Exception = Nothing
 
         Dim retval As ExternSchemesDefinition = HelpersObnorelPublic.Data.XMLtoGeneric(Of ExternSchemesDefinition)(_xml, _elementName, exDeserialize)
+        ' A file that can't be read or deserialized gives no scheme definitions.
+        If exErr IsNot Nothing OrElse exDeserialize IsNot Nothing Then Return New ExternSchemesDefinition
         Return retval
     End Function
 

@@ -83,7 +83,7 @@ Public Class licCalc2023_dlPDF
 
     Private Function RemoveInvalidFileNameChars(ByVal fileName As String) As String
         For Each c As Char In System.IO.Path.GetInvalidFileNameChars()
-            fileName = fileName.Replace(c, "*")
+            fileName = fileName.Replace(c, "_")
         Next
         Return fileName
     End Function

@@ -35,6 +35,21 @@ Public Class LicenseCalculation2023Tests
     End Sub
 
     <Fact>
+    Public Sub ButtonsShowNoMonthsWhenTheSchemeFileCannotBeRead()
+        Dim file = IO.Path.Combine(Configuration.ConfigurationManager.AppSettings("SiteRoot"), "App_Data", "extern_scheme_definitions.xml")
+        IO.File.Move(file, file & ".away")
+        Try
+            Dim site As New Site
+            site.SignIn()
+            Dim page = site.PostBack(PagePath, site.GetText(PagePath), "btn_get_calranex_lite", "x")
+            Assert.Contains("id=""tbl_pdfResults""", page)
+            Assert.Empty(Site.Grid(page))
+        Finally
+            IO.File.Move(file & ".away", file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BasicAndTrialButtonsShowTheMonthsOfTheirOwnLevel()
         AddPoll(BasicAndTrialScheme, "x", False, "Calranex_Webex_Basic", #2020-01-05#)
         AddPoll(BasicAndTrialScheme, "x", False, "Calranex_Webex_Trial", #2020-02-05#)

@@ -39,6 +39,7 @@ public class Queries2Tests
         Assert.Equal(new[] { 0, 1 }, new[] { first, second }.Select(g => Convert.ToInt32(Query("SELECT active FROM Params WHERE GUID=@0", g).Rows[0][0])));
         string encrypted = (string)Query("SELECT params_enc FROM Params WHERE GUID=@0", customer).Rows[0][0];
         Assert.Equal("secret=x", AutoprovLibs.v2017.Cloud.AESCrypto.Decryption.String2String(encrypted, Key));
+        Assert.Equal("", Query("SELECT params FROM Params WHERE GUID=@0", customer).Rows[0][0]);
         Assert.Equal("", Query("SELECT params_enc FROM Params WHERE GUID=@0", listed).Rows[0][0]);
 
         Query("UPDATE Params SET params='changed' WHERE GUID=@0", customer);
@@ -52,12 +53,15 @@ public class Queries2Tests
     [Fact]
     public void GetParamsCleansEmptyDuplicatesAndReturnsTheActiveRow()
     {
-        string scheme = NewGUID(), active = "0" + NewGUID().Substring(1), empty = "1" + NewGUID().Substring(1);
+        string scheme = NewGUID(), older = "0" + NewGUID().Substring(1), active = "1" + NewGUID().Substring(1), empty = "2" + NewGUID().Substring(1);
+        Query("INSERT INTO Params (GUID, SchemeGUID, active, paramsType, params) VALUES (@0, @1, 0, 0, 'old=10'), (@2, @1, 0, 0, '')", older, scheme, empty);
         Queries2.Params.Save(active, scheme, 1, ParamsTypes.SchemeParams, "en", "x=1", 0, 0, false);
-        Query("INSERT INTO Params (GUID, SchemeGUID, active, paramsType, params) VALUES (@0, @1, 0, 0, '')", empty, scheme);
+        Queries2.Params.Save(NewGUID(), scheme, 0, ParamsTypes.CustomerEncryptedParams, "en", "s=1", 0, 0, false);
+        Queries2.Params.Save(NewGUID(), scheme, 1, ParamsTypes.CustomerEncryptedParams, "en", "s=2", 0, 0, false);
 
         Assert.Equal("x=1", Queries2.Params.getParams(scheme, ParamsTypes.SchemeParams, false));
-        Assert.Empty(Query("SELECT GUID FROM Params WHERE GUID=@0", empty).Rows);
+        Assert.Equal(new[] { older, active }, Query("SELECT GUID FROM Params WHERE SchemeGUID=@0 AND paramsType=0 ORDER BY GUID", scheme).Rows.Cast<DataRow>().Select(r => r[0]));
+        Assert.Equal("s=2", Queries2.Params.getParams(scheme, ParamsTypes.CustomerEncryptedParams, false));
 
         Queries2.Params.Save(active, scheme, 1, ParamsTypes.SchemeParams, "en", "x=1", 0, 1, true);
         Assert.Equal("", Queries2.Params.getParams(scheme, ParamsTypes.SchemeParams, false));
