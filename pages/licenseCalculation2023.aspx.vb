@@ -24,7 +24,7 @@ Partial Class editor_licensing_licenseCalculation2023
     Private pPageInitialized As Boolean = False
     Private pRightShow As Boolean = False
     Private pRightEdit As Boolean = False
-    Private xlicense As ServerLicense.Lic
+    Private pLicense As ServerLicense.Lic
     Private pIsWwwMyProvisioningSuperAdmin As Boolean = False
 
     Private Sub _initPage()
@@ -43,16 +43,16 @@ Partial Class editor_licensing_licenseCalculation2023
             Response.Redirect("../../editor/builder/error.aspx")
         End If
 
-        xlicense = CType(HelpersAutoprov.Application.GetApplicationGlobalVariable("AppVarName_License"), ServerLicense.Lic)
+        pLicense = CType(HelpersAutoprov.Application.GetApplicationGlobalVariable("AppVarName_License"), ServerLicense.Lic)
 
         ' Both rights also require licensing to be enabled in the server license; with it
         ' disabled, nobody gets show or edit.
-        pRightShow = xlicense.Licensing.Enabled And (PageRights.HasRight(vars.agent, pageRightsEnum.licensing_diagramUsers_show))
-        pRightEdit = xlicense.Licensing.Enabled And (PageRights.HasRight(vars.agent, pageRightsEnum.licensing_diagramUsers_edit))
+        pRightShow = pLicense.Licensing.Enabled And (PageRights.HasRight(vars.agent, pageRightsEnum.licensing_diagramUsers_show))
+        pRightEdit = pLicense.Licensing.Enabled And (PageRights.HasRight(vars.agent, pageRightsEnum.licensing_diagramUsers_edit))
 
         Call PageRights.HasPageRights(vars.agent, pRightShow, pRightEdit, "You are not allowed to see this page!", Nothing)
 
-        pIsWwwMyProvisioningSuperAdmin = HelpersAutoprov.Common.IsMelvaRexSuperAdmin(xlicense.customerGUID, vars.agent.AgentType)
+        pIsWwwMyProvisioningSuperAdmin = HelpersAutoprov.Common.IsMelvaRexSuperAdmin(pLicense.customerGUID, vars.agent.AgentType)
 
         LoadObjects()
         LoadJS()
@@ -68,8 +68,7 @@ Partial Class editor_licensing_licenseCalculation2023
 #End Region
 
     Private Function GetLicenseLevelOfProductName(licenseLevelOfProduct As Cloud.Enums.LicenseLevelOfProduct) As String
-        Dim retval = System.Enum.GetName(GetType(Cloud.Enums.LicenseLevelOfProduct), licenseLevelOfProduct)
-        Return retval
+        Return System.Enum.GetName(GetType(Cloud.Enums.LicenseLevelOfProduct), licenseLevelOfProduct)
     End Function
 
     Private Sub LoadObjects()
@@ -182,12 +181,9 @@ Partial Class editor_licensing_licenseCalculation2023
             ' the first of the month with no time part.
             Dim match = hardCopies.Find(Function(x) x.CalculationMonth = calcDate)
             Dim hardCopyGuid As String = String.Empty
-            If match Is Nothing Then
-            Else
-                hardCopyGuid = match.GUID
-            End If
+            If match IsNot Nothing Then hardCopyGuid = match.GUID
 
-            Rendering.DrawPDFtIcon(tbl_pdfResults, hardCopyGuid, foundScheme.GUID, isLite, licenseLevelOfProduct, calcDate.Year, calcDate.Month, foundScheme.CustomerDescription, foundScheme.SchemeDescription)
+            Rendering.DrawPDFIcon(tbl_pdfResults, hardCopyGuid, foundScheme.GUID, isLite, licenseLevelOfProduct, calcDate.Year, calcDate.Month, foundScheme.CustomerDescription, foundScheme.SchemeDescription)
         Next
     End Sub
 
@@ -251,7 +247,7 @@ Partial Class editor_licensing_licenseCalculation2023
     End Class
 
     Private Class Rendering
-        Friend Shared Sub DrawPDFtIcon(tbl_pdfResults As Table, pdfGUID As String, extSchDefGUID As String, isLite As Boolean, licenseLevelOfProduct As String, year As Integer, month As Integer, customerDesc As String, schemeDesc As String)
+        Friend Shared Sub DrawPDFIcon(tbl_pdfResults As Table, pdfGUID As String, extSchDefGUID As String, isLite As Boolean, licenseLevelOfProduct As String, year As Integer, month As Integer, customerDesc As String, schemeDesc As String)
             tbl_pdfResults.CssClass = "tbl_PdfResults"
 
             ' A new row starts only when the year differs from the last row. This needs the input
@@ -276,7 +272,7 @@ Partial Class editor_licensing_licenseCalculation2023
             ' If a stored PDF exists, the icon links straight to the download. Otherwise it
             ' carries the data the async generator needs.
             If Not String.IsNullOrEmpty(pdfGUID) Then
-                dl.NavigateUrl = String.Format("{0}?guid={1}&ext_sch_def_guid={2}&y={3}&m={4}", "../../handlers/licensing/licCalc2023_dlPDF.ashx", pdfGUID, extSchDefGUID, CStr(year), CStr(month))
+                dl.NavigateUrl = String.Format("{0}?guid={1}&ext_sch_def_guid={2}&y={3}&m={4}", "../../handlers/licensing/licCalc2023_dlPDF.ashx", pdfGUID, extSchDefGUID, year, month)
             ElseIf Not String.IsNullOrEmpty(extSchDefGUID) Then
                 dl.NavigateUrl = "#"
                 dl.CssClass = pCss_have_to_load
@@ -304,11 +300,11 @@ Partial Class editor_licensing_licenseCalculation2023
                 img.ImageUrl = Consts.URLs.Images.Icons.x48.sync_
             End If
 
-            Dim frruf As New HtmlGenericControl("div")
-            dl.Controls.Add(frruf)
+            Dim divLabel As New HtmlGenericControl("div")
+            dl.Controls.Add(divLabel)
 
             Dim lit As New Literal
-            frruf.Controls.Add(lit)
+            divLabel.Controls.Add(lit)
             ' The month is padded to two digits, so month 3 shows as "03" before the slash and
             ' year.
             lit.Text = String.Format("{0:00}/{1}", month, year)
@@ -326,34 +322,32 @@ Partial Class editor_licensing_licenseCalculation2023
     End Function
 
     Friend Shared Function GetHardCopies(schemeGUID As String, licenseLevelOfProduct As String) As List(Of LICENSE_CALCULATION_CALRANEX_PDF)
-        Dim TopOut As String = "GUID, LicenseLevelOfProduct, CalculationMonth, LENGTH(PDF) AS DataLength"
-        Dim WHEREels As New ArrayList
-        WHEREels.Add(String.Format("SchemeGUID='{0}'", EscapeSqlValue(schemeGUID)))
-        WHEREels.Add(String.Format("LicenseLevelOfProduct='{0}'", EscapeSqlValue(licenseLevelOfProduct)))
+        Dim cols As String = "GUID, LicenseLevelOfProduct, CalculationMonth, LENGTH(PDF) AS DataLength"
+        Dim where As New ArrayList
+        where.Add(String.Format("SchemeGUID='{0}'", EscapeSqlValue(schemeGUID)))
+        where.Add(String.Format("LicenseLevelOfProduct='{0}'", EscapeSqlValue(licenseLevelOfProduct)))
 
-        Dim dtHardCopies = SQL2.SELECT_FROM_TABLE(DBTables.license_calculation_calranex_pdf, TopOut, "", Nothing, WHEREels, 0)
-        Dim retval As List(Of LICENSE_CALCULATION_CALRANEX_PDF) = HelpersObnorelPublic.Data.DataTableToList(Of LICENSE_CALCULATION_CALRANEX_PDF)(dtHardCopies)
-
-        Return retval
+        Dim dtHardCopies = SQL2.SELECT_FROM_TABLE(DBTables.license_calculation_calranex_pdf, cols, "", Nothing, where, 0)
+        Return HelpersObnorelPublic.Data.DataTableToList(Of LICENSE_CALCULATION_CALRANEX_PDF)(dtHardCopies)
     End Function
 
     Friend Shared Function GetDistinctDates(schemeGUID As String, isLite As Boolean, licenseLevelOfProduct As String) As List(Of Date)
         ' This builds the first day of each month from the year and month columns, so CalcDate is
         ' comparable with CalculationMonth.
-        Dim TopOut As String = "DISTINCT(CONVERT(CONCAT(CreatedDateYear, '-', CreatedDateMonth, '-1'), DATE)) AS CalcDate"
-        Dim WHEREels As New ArrayList
+        Dim cols As String = "DISTINCT(CONVERT(CONCAT(CreatedDateYear, '-', CreatedDateMonth, '-1'), DATE)) AS CalcDate"
+        Dim where As New ArrayList
         If isLite Then
-            WHEREels.Add("IsLite=1")
+            where.Add("IsLite=1")
         ElseIf Not String.IsNullOrEmpty(licenseLevelOfProduct) Then
-            WHEREels.Add(String.Format("LicenseLevelOfProduct='{0}'", EscapeSqlValue(licenseLevelOfProduct)))
+            where.Add(String.Format("LicenseLevelOfProduct='{0}'", EscapeSqlValue(licenseLevelOfProduct)))
         End If
         ' The cutoff is the first day of the current month, so only completed months are listed
         ' and the running month is excluded.
-        WHEREels.Add(String.Format("CreatedDate<'{0}'", HelpersObnorelPublic.Common.MySqlDate(New Date(Today.Year, Today.Month, 1), True)))
-        WHEREels.Add(String.Format("SchemeGUID='{0}'", EscapeSqlValue(schemeGUID)))
+        where.Add(String.Format("CreatedDate<'{0}'", HelpersObnorelPublic.Common.MySqlDate(New Date(Today.Year, Today.Month, 1), True)))
+        where.Add(String.Format("SchemeGUID='{0}'", EscapeSqlValue(schemeGUID)))
 
         ' The ascending order by CalcDate is required by the row grouping in Rendering.
-        Dim dtNinjaPollIncomingMonthDistinct = SQL2.SELECT_FROM_TABLE(DBTables.ninja_poll_incoming_month_distinct, TopOut, "CalcDate", SQL2.OrderBY.asc, WHEREels, 0)
+        Dim dtNinjaPollIncomingMonthDistinct = SQL2.SELECT_FROM_TABLE(DBTables.ninja_poll_incoming_month_distinct, cols, "CalcDate", SQL2.OrderBY.asc, where, 0)
         Dim retval As New List(Of Date)
         For Each row As DataRow In dtNinjaPollIncomingMonthDistinct.Rows
             retval.Add(CDate(row(0)))

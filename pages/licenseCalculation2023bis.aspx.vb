@@ -74,7 +74,7 @@ Implements System.Web.SessionState.IRequiresSessionState
                 pRightShow = _license.Licensing.Enabled And PageRights.HasRight(vars.agent, UserRights.licensing_boxes_view)
                 pRightEdit = _license.Licensing.Enabled And PageRights.HasRight(vars.agent, UserRights.licensing_boxes_edit)
 
-                PageRights.HasPageRights(vars.agent, CInt(pRightShow), CInt(pRightEdit), "You are not allowed to see this page!", Nothing)
+                PageRights.HasPageRights(vars.agent, pRightShow, pRightEdit, "You are not allowed to see this page!", Nothing)
 
                 _IsWwwMyProvisioningSuperAdmin = HelpersAutoprov.Common.IsMelvaRexSuperAdmin(_license.customerGUID, .AgentType)
             End With
@@ -131,7 +131,7 @@ Implements System.Web.SessionState.IRequiresSessionState
         str.AppendLine("             console.info('resp_data', data);")
         str.AppendFormat("           $link.removeClass('{0}');", pCss_have_to_load)
         ' The response must carry pdf_guid, ext_sch_def_guid, year and month. This URL has the
-        ' same shape as the one built for existing reports in DrawPDFtIcon.
+        ' same shape as the one built for existing reports in DrawPDFIcon.
         str.AppendFormat("           $link.attr('href', '{0}?guid=' + data.pdf_guid + '&ext_sch_def_guid=' + data.ext_sch_def_guid + '&y=' + data.year + '&m=' + data.month);", "../../handlers/licensing/licCalc2023_dlPDF.ashx")
         str.Append("                 $('img', $link).attr('src', pdfIcon)")
         str.AppendLine("         }")
@@ -171,11 +171,11 @@ Implements System.Web.SessionState.IRequiresSessionState
         Dim customerguid As String = cmb_customers.SelectedItem.Value
 
         ' The full definitions table is reloaded and filtered in memory for the chosen customer.
-        Dim tmp2 = DBData.GetExternalSchemeDefinitions_LISTOFOBJ()
+        Dim definitions = DBData.GetExternalSchemeDefinitions_LISTOFOBJ()
 
         With cmb_schemes
             .Items.Clear()
-            For Each x In tmp2.FindAll(Function(y) y.CustomerGUID = customerguid)
+            For Each x In definitions.FindAll(Function(y) y.CustomerGUID = customerguid)
                 .Items.Add(New RadComboBoxItem(x.SchemeDesc, x.GUID))
             Next
             ' A blank item heads the scheme list, so the user must pick a scheme explicitly.
@@ -230,8 +230,7 @@ Implements System.Web.SessionState.IRequiresSessionState
         End Function
 
         Friend Shared Function GetExternalSchemeDefinitions_LISTOFOBJ() As List(Of DBGenerics.license_calculation_external_scheme_definition)
-            Return CType(Data.DataTableToList(Of DBGenerics.license_calculation_external_scheme_definition)(GetExternalSchemeDefinitions_DATATABLE),
-                         List(Of DBGenerics.license_calculation_external_scheme_definition))
+            Return Data.DataTableToList(Of DBGenerics.license_calculation_external_scheme_definition)(GetExternalSchemeDefinitions_DATATABLE)
         End Function
 
         Friend Shared Function GetCalculationStart(customerGUID As String, schemeGUID As String) As DateTime
@@ -255,13 +254,13 @@ Implements System.Web.SessionState.IRequiresSessionState
             where.Add($"SchemeGUID='{SqlText(schemeGUID)}'")
             Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(DbTableNames.ninja_poll_incoming_month_distinct, cols, "CalcDate", SQL2.OrderBY.ASC, where, 0)
 
-            Dim tmp As New List(Of DateTime)
+            Dim dates As New List(Of DateTime)
 
             For Each x As DataRow In dt.Rows
-                tmp.Add(CDate(x(0)))
+                dates.Add(CDate(x(0)))
             Next
 
-            Return tmp
+            Return dates
         End Function
 
         Friend Shared Function GetHardCopies_LICENSE_CALCULATION_CALRANEX_PDF(schemeGUID As String, licenseLevelOfProduct As String) As List(Of DBGenerics.LICENSE_CALCULATION_CALRANEX_PDF)
@@ -273,9 +272,7 @@ Implements System.Web.SessionState.IRequiresSessionState
             where.Add($"LicenseLevelOfProduct='{SqlText(licenseLevelOfProduct)}'")
             Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(DbTableNames.license_calculation_calranex_pdf, cols, "", SQL2.OrderBY.None, where, 0)
 
-            Dim tmp As List(Of DBGenerics.LICENSE_CALCULATION_CALRANEX_PDF) =
-                CType(Data.DataTableToList(Of DBGenerics.LICENSE_CALCULATION_CALRANEX_PDF)(dt), List(Of DBGenerics.LICENSE_CALCULATION_CALRANEX_PDF))
-            Return tmp
+            Return Data.DataTableToList(Of DBGenerics.LICENSE_CALCULATION_CALRANEX_PDF)(dt)
         End Function
 
         Friend Shared Function GetHardCopies_REQUEST_CALCULATION_HARD_COPY(customerGUID As String, schemeGUID As String) As List(Of DBGenerics.REQUEST_CALCULATION_HARD_COPY)
@@ -286,9 +283,7 @@ Implements System.Web.SessionState.IRequiresSessionState
             where.Add($"SchemeGUID='{SqlText(schemeGUID)}'")
             Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(DbTableNames.requestCalculationHardcopy, cols, "", SQL2.OrderBY.None, where, 0)
 
-            Dim tmp As List(Of DBGenerics.REQUEST_CALCULATION_HARD_COPY) =
-                CType(Data.DataTableToList(Of DBGenerics.REQUEST_CALCULATION_HARD_COPY)(dt), List(Of DBGenerics.REQUEST_CALCULATION_HARD_COPY))
-            Return tmp
+            Return Data.DataTableToList(Of DBGenerics.REQUEST_CALCULATION_HARD_COPY)(dt)
         End Function
 
     End Class
@@ -347,13 +342,13 @@ Implements System.Web.SessionState.IRequiresSessionState
                         ' Matching is on year and month only, so the day stored in
                         ' CalculationMonth does not matter. If several rows share a month, the
                         ' first one found wins.
-                        Dim tmp As DBGenerics.REQUEST_CALCULATION_HARD_COPY = hard_copies.Find(Function(x) x.CalculationMonth.Year = y And x.CalculationMonth.Month = m)
-                        If tmp IsNot Nothing Then pdfGUID = tmp.GUID
-                        Rendering.DrawPDFtIcon(tbl_pdfResults, ExternalSchemeDefinition, pdfGUID, y, m)
+                        Dim hardCopy As DBGenerics.REQUEST_CALCULATION_HARD_COPY = hard_copies.Find(Function(x) x.CalculationMonth.Year = y And x.CalculationMonth.Month = m)
+                        If hardCopy IsNot Nothing Then pdfGUID = hardCopy.GUID
+                        Rendering.DrawPDFIcon(tbl_pdfResults, ExternalSchemeDefinition, pdfGUID, y, m)
                     Next
                 Next
             Else
-                ' The table class is set here as well because DrawPDFtIcon, which normally sets
+                ' The table class is set here as well because DrawPDFIcon, which normally sets
                 ' it, is not called on this path.
                 tbl_pdfResults.CssClass = "tbl_PdfResults"
                 HTML.AddTD(tbl_pdfResults, True, "no data available. request history is empty for the scheme!", "empty-scheme-data", String.Empty)
@@ -381,14 +376,14 @@ Implements System.Web.SessionState.IRequiresSessionState
         Friend Shared Sub Render(tbl_pdfResults As Table, ExternalSchemeDefinition As DBGenerics.license_calculation_external_scheme_definition)
             Dim distinct_dates As List(Of DateTime) = DBData.GetDistinctDates_poll_incoming_month_distinct(ExternalSchemeDefinition.SchemeGUID, ExternalSchemeDefinition.IsLite, ExternalSchemeDefinition.LicenseLevelOfProduct)
             Dim hard_copies As List(Of DBGenerics.LICENSE_CALCULATION_CALRANEX_PDF) = DBData.GetHardCopies_LICENSE_CALCULATION_CALRANEX_PDF(ExternalSchemeDefinition.SchemeGUID, ExternalSchemeDefinition.LicenseLevelOfProduct)
-            For Each dt As DateTime In distinct_dates
+            For Each calcDate As DateTime In distinct_dates
                 Dim pdfGUID As String = String.Empty
                 ' This uses exact DateTime equality. A hard copy matches only when
                 ' CalculationMonth is exactly the first day at midnight, the same value CalcDate
                 ' is built as.
-                Dim tmp As DBGenerics.LICENSE_CALCULATION_CALRANEX_PDF = hard_copies.Find(Function(x) x.CalculationMonth = dt)
-                If tmp IsNot Nothing Then pdfGUID = tmp.GUID
-                Rendering.DrawPDFtIcon(tbl_pdfResults, ExternalSchemeDefinition, pdfGUID, dt.Year, dt.Month)
+                Dim hardCopy As DBGenerics.LICENSE_CALCULATION_CALRANEX_PDF = hard_copies.Find(Function(x) x.CalculationMonth = calcDate)
+                If hardCopy IsNot Nothing Then pdfGUID = hardCopy.GUID
+                Rendering.DrawPDFIcon(tbl_pdfResults, ExternalSchemeDefinition, pdfGUID, calcDate.Year, calcDate.Month)
             Next
         End Sub
 
@@ -396,7 +391,7 @@ Implements System.Web.SessionState.IRequiresSessionState
 
     Private Class Rendering
 
-        Friend Shared Sub DrawPDFtIcon(tbl_pdfResults As Table, ExternalSchemeDefinition As DBGenerics.license_calculation_external_scheme_definition, pdfGUID As String, year As Integer, month As Integer)
+        Friend Shared Sub DrawPDFIcon(tbl_pdfResults As Table, ExternalSchemeDefinition As DBGenerics.license_calculation_external_scheme_definition, pdfGUID As String, year As Integer, month As Integer)
             tbl_pdfResults.CssClass = "tbl_PdfResults"
 
             ' A new row starts only when the year differs from the last row's data-year. Months
