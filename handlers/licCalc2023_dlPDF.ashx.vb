@@ -44,8 +44,8 @@ Public Class licCalc2023_dlPDF
         If definition Is Nothing Then Exit Sub
 
 
-        Dim callGUID As String = req.QueryString("guid")
-        If String.IsNullOrEmpty(callGUID) Then Exit Sub
+        Dim pdfGUID As String = req.QueryString("guid")
+        If String.IsNullOrEmpty(pdfGUID) Then Exit Sub
 
         Dim y As Integer = 0
         Dim m As Integer = 0
@@ -63,7 +63,7 @@ Public Class licCalc2023_dlPDF
         ' schemes, so this check must stay after the one above.
         If y = Today.Year And m = Today.Month Then tbl_name = TableNames.license_calculation_pdf_temp
 
-        Dim pdf() As Byte = SQL2.SELECT_SCALAR_FROM_TABLE(tbl_name, "PDF", String.Format("GUID='{0}'", EscapeSql(callGUID)), GetType(Byte))
+        Dim pdf() As Byte = SQL2.SELECT_SCALAR_FROM_TABLE(tbl_name, "PDF", String.Format("GUID='{0}'", EscapeSql(pdfGUID)), GetType(Byte))
         ' No row or an empty PDF column means there is nothing to send.
         If pdf Is Nothing Then Exit Sub
         If pdf.Length = 0 Then Exit Sub
@@ -98,8 +98,7 @@ Public Class licCalc2023_dlPDF
     Private Function GetExternalSchemeDefinitions() As List(Of license_calculation_external_scheme_definition)
         ' Reads every definition, and the caller filters the list in memory.
         Dim tbl As DataTable = SQL2.SELECT_FROM_TABLE(TableNames.license_calculation_external_scheme_definitions, "*", "CustomerDesc", SQL2.OrderBY.Asc, "", 0)
-        Dim ret = HelpersObnorelPublic.Data.DataTableToList(Of license_calculation_external_scheme_definition)(tbl)
-        Return ret
+        Return HelpersObnorelPublic.Data.DataTableToList(Of license_calculation_external_scheme_definition)(tbl)
     End Function
 
 End Class

@@ -163,7 +163,7 @@ Partial Class licCalc2023_genPDF
             fvs.Add(New SQL2.FieldValue("SchemeGUID", schemeGUID))
             fvs.Add(New SQL2.FieldValue("IsLite", IIf(isLite, 1, 0)))
             fvs.Add(New SQL2.FieldValue("LicenseLevelOfProduct", licenseLevelOfProduct))
-            ' CreatedDate is the day only, so GetExtistingThisMonthPDF_GUID can match it by
+            ' CreatedDate is the day only, so GetExistingThisMonthPDF_GUID can match it by
             ' equality.
             fvs.Add(New SQL2.FieldValue("CreatedDate", Common.MySqlDate(Today, False)))
             fvs.Add(New SQL2.FieldValue("RoboTimeStamp", Common.MySqlNow))
@@ -178,7 +178,7 @@ Partial Class licCalc2023_genPDF
         ''' Matches only PDFs stored with today's CreatedDate and the same scheme, Lite flag and
         ''' product level. Returns whatever the scalar query yields when none exists.
         ''' </summary>
-        Friend Shared Function GetExtistingThisMonthPDF_GUID(schemeGUID As String, isLite As Boolean, licenseLevelOfProduct As String) As String
+        Friend Shared Function GetExistingThisMonthPDF_GUID(schemeGUID As String, isLite As Boolean, licenseLevelOfProduct As String) As String
 
             Dim arWhere As New ArrayList
             With arWhere
@@ -189,9 +189,7 @@ Partial Class licCalc2023_genPDF
             End With
 
             Dim strWhere As String = Common.ArrayToString(arWhere, " AND ")
-            Dim pdfGUID As String = SQL2.SELECT_SCALAR_FROM_TABLE(DBTables.license_calculation_pdf_temp, "GUID", strWhere, GetType(String))
-
-            Return pdfGUID
+            Return SQL2.SELECT_SCALAR_FROM_TABLE(DBTables.license_calculation_pdf_temp, "GUID", strWhere, GetType(String))
 
         End Function
 
@@ -208,7 +206,7 @@ Partial Class licCalc2023_genPDF
                 fvs.Add(New SQL2.FieldValue("schemeGUID", schemeGUID))
                 ' Every public property of Calculation becomes a column of the same name. Adding a
                 ' property to the class adds a column to the insert.
-                For Each p As System.Reflection.PropertyInfo In GetType(DBGenerics.Calculation).GetProperties.ToList
+                For Each p As System.Reflection.PropertyInfo In GetType(DBGenerics.Calculation).GetProperties
                     fvs.Add(New SQL2.FieldValue(p.Name, p.GetValue(calc)))
                 Next
                 lst.Add(fvs)
@@ -218,8 +216,7 @@ Partial Class licCalc2023_genPDF
         End Sub
         Friend Shared Function SaveHardCopy(customerGUID As String, schemeGUID As String, hardCopy As DBGenerics.REQUEST_CALCULATION_HARD_COPY) As Boolean
 
-            Dim saved As Boolean = SQL2.SaveRow(Of DBGenerics.REQUEST_CALCULATION_HARD_COPY)(DBTables.ninja_keys_request_license_calculation_hardcopy, hardCopy, "GUID", hardCopy.GUID, True)
-            Return saved
+            Return SQL2.SaveRow(Of DBGenerics.REQUEST_CALCULATION_HARD_COPY)(DBTables.ninja_keys_request_license_calculation_hardcopy, hardCopy, "GUID", hardCopy.GUID, True)
 
         End Function
 
@@ -631,7 +628,7 @@ Partial Class licCalc2023_genPDF
                 ' Days from the creation day to the month end, inclusive, capped at 30. Creating
                 ' on the 16th of a 31-day month gives 31 - 16 + 1 = 16. Creating on the 1st gives
                 ' 31, capped to 30. Creating on the 1st of a 28-day month gives 28.
-                Dim calcDays As Integer = DateTime.DaysInMonth(d.Year, CDate(newLic.CreatedDate).Month) - (CDate(newLic.CreatedDate).Day) + 1
+                Dim calcDays As Integer = DateTime.DaysInMonth(d.Year, d.Month) - d.Day + 1
                 calcDays = Math.Min(calcDays, 30)
 
                 calculations.Add(New DBGenerics.Calculation() With {
@@ -737,7 +734,7 @@ Partial Class licCalc2023_genPDF
         Dim isCalranex As Boolean = def.IsLite Or Not String.IsNullOrEmpty(def.LicenseLevelOfProduct)
 
         Dim pdfGUID As String = String.Empty
-        If isCurrentMonth Then pdfGUID = DBSaves_TempData.GetExtistingThisMonthPDF_GUID(def.SchemeGUID, def.IsLite, def.LicenseLevelOfProduct)
+        If isCurrentMonth Then pdfGUID = DBSaves_TempData.GetExistingThisMonthPDF_GUID(def.SchemeGUID, def.IsLite, def.LicenseLevelOfProduct)
         If String.IsNullOrEmpty(pdfGUID) Then
             Dim pricing As List(Of LicensePricing) = LicensePricing.GetPricing(calcMonth)
             Dim pdfData As Byte()
