@@ -1,5 +1,4 @@
 using System;
-using System.Runtime.CompilerServices;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 
@@ -19,8 +18,7 @@ public partial class Queries2
             _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("Position", (int)Position));
             _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("TopMost", TopMost));
 
-            bool result = HelpersObnorelPublic.SQL2.SaveRow(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.EnumeratedMessages), _sf, "GUID", MessageEditorGUID, false);
-            return result;
+            return HelpersObnorelPublic.SQL2.SaveRow(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.EnumeratedMessages), _sf, "GUID", MessageEditorGUID, false);
         }
 
         public static System.Data.DataRow GetLastMessage(AutoprovConsts.Intern.MessageLevel messageLevel, string schemeGUID, string groupGUID, string accountGUID)
@@ -91,8 +89,7 @@ public partial class Queries2
                 _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("Deleted", deleted));
             }
 
-            bool result = HelpersObnorelPublic.SQL2.SaveRow(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.Params), _sf, "GUID", paramsGUID, false);
-            return result;
+            return HelpersObnorelPublic.SQL2.SaveRow(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.Params), _sf, "GUID", paramsGUID, false);
         }
 
         public static System.Data.DataTable getParams_DT(String schemeGUID, AutoprovConsts.ParamsTypes paramsType, bool deletedParams)
@@ -171,7 +168,7 @@ public partial class Queries2
                     }
                     else
                     {
-                        _al.Add(RuntimeHelpers.GetObjectValue(dr_["GUID"]));
+                        _al.Add(dr_["GUID"]);
                     }
                 }
 
@@ -191,30 +188,30 @@ public partial class Queries2
                 bool encryptionOK = new System.Collections.Generic.List<string>{"b322dfe869b24ebda9ec81f9d7f716fb", "99fc8b4d1ae04fee884767fd8e309c85", "0fa832d112ac419c948bfb9d17b201b3", "b75d35768dc24336b11471279352f819", "b930c6888f6146d38a02f6527aecc94b", "6e094e211d3249329c60c69ca51283d6", "8cdf328076e648b7a86f9ac2ec9d240b", "d9b7a10cad084396b91e1987447377b9", "afe134ce7aeb422fae7d1befa9b9eb13", "e9a06be042034f458c57b45e3be4ec9d", "973d69c961174d7796d2042fb6ada20c", "52d6b4a076e845b8b87154542a5de815" }.Find(x => HelpersObnorelPublic.Common.StringsEqual(x, schemeGUID)) == null;
 
                 // 141208 - Support for fleksibel crypted params
-                bool pE = false;
-                String pS = string.Empty;
-                String pE_NC = string.Empty;
+                bool hasParamsEnc = false;
+                String paramsColumn = string.Empty;
+                String paramsEncColumn = string.Empty;
                 foreach (System.Data.DataColumn dc in dr.Table.Columns)
                 {
                     String columnName = dc.ColumnName;
                     if (HelpersObnorelPublic.Common.StringsEqual(columnName, "params"))
                     {
-                        pS = columnName;
+                        paramsColumn = columnName;
                     }
 
                     if (HelpersObnorelPublic.Common.StringsEqual(columnName, "params_enc"))
                     {
-                        pE = true;
-                        pE_NC = columnName;
+                        hasParamsEnc = true;
+                        paramsEncColumn = columnName;
                     }
                 }
 
-                result = Conversions.ToString(dr[pS]);
+                result = Conversions.ToString(dr[paramsColumn]);
 
-                if (pE & encryptionOK)
+                if (hasParamsEnc & encryptionOK)
                 {
                     // Decrypt params...
-                    string params_enc = Conversions.ToString(dr[pE_NC]);
+                    string params_enc = Conversions.ToString(dr[paramsEncColumn]);
                     if (!string.IsNullOrEmpty(params_enc))
                     {
                         result = AutoprovLibs.v2017.Cloud.AESCrypto.Decryption.String2String(params_enc, Conversions.ToString(AutoprovLibs.v2017.Cloud.AES_Encryption_DATABASE_INTERNAL_KEY));
@@ -228,8 +225,6 @@ public partial class Queries2
 
         public static string getParamValue(String schemeGUID, String paramName, Boolean getDefaultFromTemplateXML)
         {
-            String result;
-
             // Try first from customer encrypted params 
             String parms = getParams(schemeGUID, AutoprovConsts.ParamsTypes.CustomerEncryptedParams, false);
 
@@ -255,15 +250,11 @@ public partial class Queries2
                 theParamValue = HelpersAutoprov.XmlParams2.getParamValue(paramName);
             }
 
-            result = theParamValue;
-
-            return result;
+            return theParamValue;
         }
 
         public static int getParamValue_MaxProxies(String schemeGUID)
         {
-            int result;
-
             // Temp define variables
             string strMaxProxies = getParamValue(schemeGUID, "\\System\\MaxProxies", false);
             int intMaxProxies = Conversions.ToInteger(Interaction.IIf(Versioned.IsNumeric(strMaxProxies), strMaxProxies, 1));
@@ -271,9 +262,7 @@ public partial class Queries2
             intMaxProxies = Math.Min(intMaxProxies, 10);
             intMaxProxies = intMaxProxies - 1;
 
-            result = intMaxProxies;
-
-            return result;
+            return intMaxProxies;
         }
     }
 
@@ -299,8 +288,7 @@ public partial class Queries2
                 _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("Deleted", deleted));
             }
 
-            bool result = HelpersObnorelPublic.SQL2.SaveRow(tableName, _sf, "GUID", messageGUID, false);
-            return result;
+            return HelpersObnorelPublic.SQL2.SaveRow(tableName, _sf, "GUID", messageGUID, false);
         }
 
         ///ATTENTION HelpersObnorelPublic.Data.DESERIALIZE!!!
@@ -374,14 +362,12 @@ public partial class Queries2
             availableMessages.Rows.Add(dr);
 
             AutoprovConsts.MessageTypes mt;
-            string tstr;
             foreach (System.Data.DataRow drm in ds.Tables["Messages"].Rows)
             {
                 dr = availableMessages.NewRow();
-                dr["messageType"] = RuntimeHelpers.GetObjectValue(drm["messageType"]);
+                dr["messageType"] = drm["messageType"];
                 mt = (AutoprovConsts.MessageTypes)Conversions.ToInteger(drm["messageType"]);
-                tstr = Enum.GetName(typeof(AutoprovConsts.MessageTypes), mt);
-                dr["Message"] = tstr;
+                dr["Message"] = Enum.GetName(typeof(AutoprovConsts.MessageTypes), mt);
                 availableMessages.Rows.Add(dr);
             }
 
@@ -409,17 +395,14 @@ public partial class Queries2
             _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("height", height));
             _sf.Add(new HelpersObnorelPublic.SQL2.FieldValue("positioning", positioning));
 
-            bool result = HelpersObnorelPublic.SQL2.SaveRow(tableName, _sf, "GUID", formGUID, false);
-            return result;
+            return HelpersObnorelPublic.SQL2.SaveRow(tableName, _sf, "GUID", formGUID, false);
         }
 
         public static System.Data.DataTable getForms(AutoprovConsts.FormType formType)
         {
             // Get all visible (meaning not deleted) forms with type specified
             string whereClause = string.Format("Deleted=0 AND FormType={0}", (int)formType);
-            System.Data.DataTable _dt = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(tableName, whereClause, "");
-
-            return _dt;
+            return HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(tableName, whereClause, "");
         }
     }
 
@@ -464,10 +447,10 @@ public partial class Queries2
                 {
                     if (Operators.ConditionalCompareObjectGreater(dr["schemeGUID"], "", false))
                     {
-                        System.Data.DataRow[] schemeDrs = _schemeDt.Select("GUID='" + Conversions.ToString(RuntimeHelpers.GetObjectValue(dr["schemeGUID"])) + "'");
+                        System.Data.DataRow[] schemeDrs = _schemeDt.Select("GUID='" + Conversions.ToString(dr["schemeGUID"]) + "'");
                         if (schemeDrs.Length > 0)
                         {
-                            dr["Scheme"] = RuntimeHelpers.GetObjectValue(schemeDrs[0]["Description"]);
+                            dr["Scheme"] = schemeDrs[0]["Description"];
                         }
                         else
                         {
@@ -476,7 +459,7 @@ public partial class Queries2
                     }
                 }
 
-                dr["foundAccount"] = RuntimeHelpers.GetObjectValue(Operators.CompareObjectGreater(dr["accountGUID"], "", false));
+                dr["foundAccount"] = Operators.CompareObjectGreater(dr["accountGUID"], "", false);
             }
 
             // Remove unused colums
